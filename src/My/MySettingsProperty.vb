@@ -1,0 +1,22 @@
+Option Strict On
+Option Explicit On
+
+
+Namespace My
+    
+    ''' <summary>
+    ''' HideModuleName lets callers write My.Settings without naming this module.
+    ''' </summary>
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute(),  _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute()>  _
+    Friend Module MySettingsProperty
+        
+        <Global.System.ComponentModel.Design.HelpKeywordAttribute("My.Settings")>  _
+        Friend ReadOnly Property Settings() As Global.PredatorCA.My.MySettings
+            Get
+                ' Every call returns the same shared default instance.
+                Return Global.PredatorCA.My.MySettings.Default
+            End Get
+        End Property
+    End Module
+End Namespace

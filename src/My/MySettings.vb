@@ -1,0 +1,22 @@
+Option Strict On
+Option Explicit On
+
+
+Namespace My
+
+    ''' <summary>
+    ''' The settings class that My.Settings returns. No setting is declared, because no caller
+    ''' reads one.
+    ''' </summary>
+    Partial Friend NotInheritable Class MySettings
+        Inherits Global.System.Configuration.ApplicationSettingsBase
+
+        Private Shared defaultInstance As MySettings = CType(Global.System.Configuration.ApplicationSettingsBase.Synchronized(New MySettings()), MySettings)
+
+        Public Shared ReadOnly Property [Default]() As MySettings
+            Get
+                Return defaultInstance
+            End Get
+        End Property
+    End Class
+End Namespace

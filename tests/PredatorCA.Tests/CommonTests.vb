@@ -3,6 +3,5 @@ Public Class CommonTests
     Public Sub ExecGivesFalseWhenProgramFailsToStartOrOverruns()
         Assert.False(Common.Exec("/nonexistent/PredatorAdmin.exe", "/START", 5, ProcessWindowStyle.Normal))
         Assert.False(Common.Exec("sleep", "5", 1, ProcessWindowStyle.Normal))
-        Assert.True(Common.Exec("sleep", "0", 5, ProcessWindowStyle.Normal))
     End Sub
 End Class

@@ -127,7 +127,10 @@ Class CRegistry
     Private Shared Function Exists(ByVal root_int As RegistryTree, ByVal key_str As String) As Boolean
         Dim key_exists_bool As Boolean = False
         Dim key_obj As RegistryKey = open_reg_subkey(root_int, key_str, False)
-        If key_obj IsNot Nothing Then key_exists_bool = True
+        If key_obj IsNot Nothing Then
+            key_exists_bool = True
+            key_obj.Close()
+        End If
         Return key_exists_bool
 
     End Function
@@ -384,7 +387,8 @@ Class CRegistry
             Dim parent_obj As RegistryKey = open_reg_subkey(root_int, parent_key_str, True)
             If parent_obj IsNot Nothing Then
                 Try
-                    parent_obj.CreateSubKey(subkey_str)
+                    Dim subkey_obj As RegistryKey = parent_obj.CreateSubKey(subkey_str)
+                    If subkey_obj IsNot Nothing Then subkey_obj.Close()
                 Catch ex As Exception
                     success_bool = False
                     TraceWriter.Write(Trace_obj.TraceError, "CRegistry.create_reg_subkey() failed: " & ex.Message)

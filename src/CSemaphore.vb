@@ -45,6 +45,7 @@ Class CSemaphore
                 TraceWriter.Write(Trace_obj.TraceInfo, "CSemaphore.Lock(" & mName_str & ", " & mTimeout_int & ") " & My.Application.Info.AssemblyName & " entered")
             Else
                 ' Dropping the object means Unlock does nothing and the next Lock tries again.
+                mSemaphore_obj.Dispose()
                 mSemaphore_obj = Nothing
             End If
         Else

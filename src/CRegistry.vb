@@ -30,9 +30,7 @@ Class CRegistry
     Private Shared Trace_obj As New TraceSwitch("CRegistry", "CRegistry")
     '
     Friend Shared Function LocalMachineAppKeyExists() As Boolean
-        ' This literal must match REG_SECTION & "\Predator", the key that every value below reads
-        ' or writes.
-        Return Exists(RegistryTree.LOCAL_MACHINE, "Software\Predator-Usb\Predator")
+        Return Exists(RegistryTree.LOCAL_MACHINE, REG_SECTION & "\Predator")
     End Function
     '
     Friend Shared Sub CreateLocalMachineAppKey()
@@ -77,12 +75,12 @@ Class CRegistry
             If drive_str IsNot Nothing Then
                 drive_str = UCase(drive_str)
                 ' This compares the whole string, not one character. An empty value sorts before
-                ' "A" and falls back to "C".
+                ' "A" and falls back to the default.
                 If Not (drive_str >= "A" And drive_str <= "Z") Then
-                    drive_str = "C"
+                    drive_str = DEFAULT_FIRST_DRIVE
                 End If
             Else
-                drive_str = "C"
+                drive_str = DEFAULT_FIRST_DRIVE
             End If
             Return drive_str
         End Get

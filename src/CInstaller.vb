@@ -133,25 +133,25 @@ Public Class CInstaller
         ' Keeps asking until the GUI lock can be taken, so removal cannot go on while the
         ' application is running.
         Dim mutex_obj As New CSemaphore("PredatorGUI", 5000)
-        Dim done_bool As Boolean = False
+        Dim gui_running_bool As Boolean = False
         Do
             ' A successful lock means the GUI does not hold it. It is released at once because
             ' only the check matters.
             If (mutex_obj.Lock() = True) Then
                 TraceWriter.Write("CInstaller.UnInstall() GUI is not running")
                 mutex_obj.Unlock()
-                done_bool = False
+                gui_running_bool = False
             Else
                 TraceWriter.Write("CInstaller.UnInstall() GUI is running: ask user to close it")
                 MsgBox("Predator is still running." & vbCrLf & _
                        "Exit Predator now and click OK.", MsgBoxStyle.Exclamation Or MsgBoxStyle.SystemModal, _
                        "Predator Removal Warning")
-                done_bool = True
+                gui_running_bool = True
             End If
-        Loop Until (done_bool = False)
+        Loop Until (gui_running_bool = False)
     End Sub
 
-#Region " IInstaller Interface "
+#Region " Custom Action Data "
     Private ReadOnly Property CustomActionData(ByVal name_str As String) As String
         Get
             CustomActionData = Me.Context.Parameters(name_str)

@@ -62,9 +62,9 @@ Class CRegistry
             ' not create keys and returns False here, which turns into an exception.
             Dim success_bool As Boolean = SetLocalMachineValue(REG_SECTION & "\Predator", REG_INSTALLPATH, value)
             If Not success_bool Then
-                Dim errorstr As String = "CRegistry.InstallPath(" & value & ") set failed"
-                TraceWriter.Write(Trace_obj.TraceError, errorstr)
-                Throw New Exception(errorstr)
+                Dim error_str As String = "CRegistry.InstallPath(" & value & ") set failed"
+                TraceWriter.Write(Trace_obj.TraceError, error_str)
+                Throw New Exception(error_str)
             End If
         End Set
     End Property
@@ -227,14 +227,14 @@ Class CRegistry
     ' Note that in some situations CurrentUser returns "Default".
     '
     Friend Shared Function GetUsersSubkey(ByVal user_name_str As String, ByVal CurrentUser_subkey_str As String) As String
-        Dim is_key_str As String = Nothing
+        Dim users_key_str As String = Nothing
         Dim user_sid_str As String = GetUserSID(user_name_str)
         If user_sid_str IsNot Nothing Then
-            is_key_str = user_sid_str & "\" & CurrentUser_subkey_str
+            users_key_str = user_sid_str & "\" & CurrentUser_subkey_str
         Else
             TraceWriter.Write(Trace_obj.TraceError, "CRegistry.get_Users_subkey(" & user_name_str & ", " & CurrentUser_subkey_str & ") failed")
         End If
-        Return is_key_str
+        Return users_key_str
     End Function
     '
     Private Shared Function CreateUsersKey(ByVal key_str As String) As Boolean

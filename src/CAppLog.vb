@@ -13,8 +13,7 @@ Friend Class CAppLog
     End Sub
     Friend Shared Sub LogMessage(ByVal source_str As String, _
                                  ByVal text_str As String)
-        Dim text_line_str As String = source_str & vbTab & text_str
-        write_line(text_line_str)
+        write_line(source_str & vbTab & text_str)
     End Sub
 
     Friend Shared Sub LogException(ByVal ex_obj As Exception)

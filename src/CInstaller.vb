@@ -82,7 +82,7 @@ Public Class CInstaller
                    MsgBoxStyle.Exclamation Or MsgBoxStyle.SystemModal, _
                    "Predator Installer")
         End If
-        TraceWriter.Write("CInstaller.copy_user_specified_file() returns " & CStr(copy_user_specified_file))
+        TraceWriter.Write("CInstaller.copy_user_specified_file() returns " & copy_user_specified_file)
     End Function
 
     Public Overrides Sub Commit(ByVal savedState As System.Collections.IDictionary)

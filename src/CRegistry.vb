@@ -134,93 +134,75 @@ Class CRegistry
     End Function
     '
     Private Shared Function GetLocalMachineValue(ByVal key_str As String, ByVal name_str As String) As String
-        Dim value_str As String = get_reg_value(RegistryTree.LOCAL_MACHINE, key_str, name_str)
-        Return value_str
+        Return get_reg_value(RegistryTree.LOCAL_MACHINE, key_str, name_str)
     End Function
     '
     Private Shared Function SetLocalMachineValue(ByVal key_str As String, ByVal name_str As String, ByVal value_str As String) As Boolean
-        Dim success_bool As Boolean = set_reg_value(RegistryTree.LOCAL_MACHINE, key_str, name_str, value_str)
-        Return success_bool
+        Return set_reg_value(RegistryTree.LOCAL_MACHINE, key_str, name_str, value_str)
     End Function
     '
     Private Shared Function SetLocalMachineValue(ByVal key_str As String, ByVal name_str As String, ByVal value_int As Int32) As Boolean
-        Dim success_bool As Boolean = set_reg_value(RegistryTree.LOCAL_MACHINE, key_str, name_str, value_int)
-        Return success_bool
+        Return set_reg_value(RegistryTree.LOCAL_MACHINE, key_str, name_str, value_int)
     End Function
     '
     Private Shared Function DeleteLocalMachineValue(ByVal key_str As String, ByVal name_str As String) As Boolean
-        Dim success_bool As Boolean = del_reg_value(RegistryTree.LOCAL_MACHINE, key_str, name_str)
-        Return success_bool
+        Return del_reg_value(RegistryTree.LOCAL_MACHINE, key_str, name_str)
     End Function
     '
     Private Shared Function CreateLocalMachineKey(ByVal key_str As String) As Boolean
-        Dim success_bool As Boolean = create_reg_key(RegistryTree.LOCAL_MACHINE, key_str)
-        Return success_bool
+        Return create_reg_key(RegistryTree.LOCAL_MACHINE, key_str)
     End Function
     '
     Private Shared Function CreateLocalMachineSubkey(ByVal parent_key_str As String, ByVal subkey_str As String) As Boolean
-        Dim success_bool As Boolean = create_reg_subkey(RegistryTree.LOCAL_MACHINE, parent_key_str, subkey_str)
-        Return success_bool
+        Return create_reg_subkey(RegistryTree.LOCAL_MACHINE, parent_key_str, subkey_str)
     End Function
     '
     Private Shared Function DeleteLocalMachineSubkey(ByVal parent_key_str As String, ByVal subkey_str As String) As Boolean
-        Dim success_bool As Boolean = del_reg_subkey(RegistryTree.LOCAL_MACHINE, parent_key_str, subkey_str)
-        Return success_bool
+        Return del_reg_subkey(RegistryTree.LOCAL_MACHINE, parent_key_str, subkey_str)
     End Function
     '
     Private Shared Function GetCurrentUserValue(ByVal key_str As String, ByVal name_str As String) As String
-        Dim value_str As String = get_reg_value(RegistryTree.CURRENT_USER, key_str, name_str)
-        Return value_str
+        Return get_reg_value(RegistryTree.CURRENT_USER, key_str, name_str)
     End Function
     '
     Private Shared Function SetCurrentUserValue(ByVal key_str As String, ByVal name_str As String, ByVal value_str As String) As Boolean
-        Dim success_bool As Boolean = set_reg_value(RegistryTree.CURRENT_USER, key_str, name_str, value_str)
-        Return success_bool
+        Return set_reg_value(RegistryTree.CURRENT_USER, key_str, name_str, value_str)
     End Function
     '
     Private Shared Function SetCurrentUserValue(ByVal key_str As String, ByVal name_str As String, ByVal value_int As Int32) As Boolean
-        Dim success_bool As Boolean = set_reg_value(RegistryTree.CURRENT_USER, key_str, name_str, value_int)
-        Return success_bool
+        Return set_reg_value(RegistryTree.CURRENT_USER, key_str, name_str, value_int)
     End Function
     '
     Private Shared Function DeleteCurrentUserValue(ByVal key_str As String, ByVal name_str As String) As Boolean
-        Dim success_bool As Boolean = del_reg_value(RegistryTree.CURRENT_USER, key_str, name_str)
-        Return success_bool
+        Return del_reg_value(RegistryTree.CURRENT_USER, key_str, name_str)
     End Function
     '
     Private Shared Function CreateCurrentUserKey(ByVal key_str As String) As Boolean
-        Dim success_bool As Boolean = create_reg_key(RegistryTree.CURRENT_USER, key_str)
-        Return success_bool
+        Return create_reg_key(RegistryTree.CURRENT_USER, key_str)
     End Function
     '
     Private Shared Function CreateCurrentUserSubkey(ByVal parent_key_str As String, ByVal subkey_str As String) As Boolean
-        Dim success_bool As Boolean = create_reg_subkey(RegistryTree.CURRENT_USER, parent_key_str, subkey_str)
-        Return success_bool
+        Return create_reg_subkey(RegistryTree.CURRENT_USER, parent_key_str, subkey_str)
     End Function
     '
     Private Shared Function DeleteCurrentUserSubkey(ByVal parent_key_str As String, ByVal subkey_str As String) As Boolean
-        Dim success_bool As Boolean = del_reg_subkey(RegistryTree.CURRENT_USER, parent_key_str, subkey_str)
-        Return success_bool
+        Return del_reg_subkey(RegistryTree.CURRENT_USER, parent_key_str, subkey_str)
     End Function
     '
     Friend Shared Function GetUsersValue(ByVal key_str As String, ByVal name_str As String) As String
-        Dim value_str As String = get_reg_value(RegistryTree.USERS, key_str, name_str)
-        Return value_str
+        Return get_reg_value(RegistryTree.USERS, key_str, name_str)
     End Function
     '
     Friend Shared Function SetUsersValue(ByVal key_str As String, ByVal name_str As String, ByVal value_str As String) As Boolean
-        Dim success_bool As Boolean = set_reg_value(RegistryTree.USERS, key_str, name_str, value_str)
-        Return success_bool
+        Return set_reg_value(RegistryTree.USERS, key_str, name_str, value_str)
     End Function
     '
     Friend Shared Function SetUsersValue(ByVal key_str As String, ByVal name_str As String, ByVal value_int As Int32) As Boolean
-        Dim success_bool As Boolean = set_reg_value(RegistryTree.USERS, key_str, name_str, value_int)
-        Return success_bool
+        Return set_reg_value(RegistryTree.USERS, key_str, name_str, value_int)
     End Function
     '
     Friend Shared Function DeleteUsersValue(ByVal key_str As String, ByVal name_str As String) As Boolean
-        Dim success_bool As Boolean = del_reg_value(RegistryTree.USERS, key_str, name_str)
-        Return success_bool
+        Return del_reg_value(RegistryTree.USERS, key_str, name_str)
     End Function
     '
     ' Generate a key path from the CurrentUser subkey of the Users tree
@@ -238,18 +220,15 @@ Class CRegistry
     End Function
     '
     Private Shared Function CreateUsersKey(ByVal key_str As String) As Boolean
-        Dim success_bool As Boolean = create_reg_key(RegistryTree.USERS, key_str)
-        Return success_bool
+        Return create_reg_key(RegistryTree.USERS, key_str)
     End Function
     '
     Friend Shared Function CreateUsersSubkey(ByVal parent_key_str As String, ByVal subkey_str As String) As Boolean
-        Dim success_bool As Boolean = create_reg_subkey(RegistryTree.USERS, parent_key_str, subkey_str)
-        Return success_bool
+        Return create_reg_subkey(RegistryTree.USERS, parent_key_str, subkey_str)
     End Function
     '
     Private Shared Function DeleteUsersSubkey(ByVal parent_key_str As String, ByVal subkey_str As String) As Boolean
-        Dim success_bool As Boolean = del_reg_subkey(RegistryTree.USERS, parent_key_str, subkey_str)
-        Return success_bool
+        Return del_reg_subkey(RegistryTree.USERS, parent_key_str, subkey_str)
     End Function
     '
     Private Shared Function get_reg_value(ByVal root_int As RegistryTree, ByVal key_str As String, ByVal name_str As String) As String

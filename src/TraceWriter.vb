@@ -9,8 +9,7 @@ Class TraceWriter
     Friend Shared Property ForceTraceWrite() As Boolean
         Get
             ' This is checked on every Write call, so each trace call touches the file system.
-            Dim forced_bool As Boolean = File.Exists(ForceTraceWrite_path)
-            Return forced_bool
+            Return File.Exists(ForceTraceWrite_path)
         End Get
         Set(value As Boolean)
             Dim flag_str As String = ForceTraceWrite_path
@@ -30,8 +29,7 @@ Class TraceWriter
     '
     Private Shared ReadOnly Property ForceTraceWrite_path() As String
         Get
-            Dim flag_path_str As String = Path.Combine(My.Computer.FileSystem.SpecialDirectories.Temp, My.Application.Info.AssemblyName & ".ForceTraceWrite.tmp")
-            Return flag_path_str
+            Return Path.Combine(My.Computer.FileSystem.SpecialDirectories.Temp, My.Application.Info.AssemblyName & ".ForceTraceWrite.tmp")
         End Get
     End Property
     '
